@@ -200,7 +200,7 @@ Public Class Form1
    ''' Loads the counterparty with code !NIEOKREŚLONY! and fills its name and address from the row;
    ''' this method does not call Save.
    ''' </summary>
-   Private Function Uzyj_KNT_Nieokreslony(ByVal rKontrahent_KNT As CDNHeal.Kontrahent, ByVal pom_tab_TraNag_row) As CDNHeal.Kontrahent
+   Private Function Uzyj_KNT_Nieokreslony(ByVal rKontrahent_KNT As CDNHeal.Kontrahent, ByVal pom_tab_TraNag_row As Object) As CDNHeal.Kontrahent
       sesja_KNT = JK_OPT_Login.CreateSession
       rKontrahent_KNT = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
 
