@@ -232,13 +232,13 @@ Public Class Form1
          ''  -----------------------------------------------------------------
          Dim Form_tmp As String() = Form_Platnosci.Split(";") : Dim Form As New ArrayList
          For Each tmp_tmp_Item As String In Form_tmp
-            Form.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
+            If tmp_tmp_Item.Contains("#") Then Form.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
          Next
          Dim Rodzaj_sprzedazy_dla_pozostalych As String = Rejestr_Odczytaj("Mapowanie rodzaju sprzedaży (1 - towary 2 - inne 3 - środki trwałe 4 - usługi 5 - środki transportu 6 - nieruchomości 7 - paliwo)", False).ToString.Trim
          ''  -----------------------------------------------------------------
          Dim Rodzaj_sprzedazy_dla_pozostalych_tmp As String() = Rodzaj_sprzedazy_dla_pozostalych.Split(";") : Dim Rodzaj_sprzedazy As New ArrayList
          For Each tmp_tmp_Item As String In Rodzaj_sprzedazy_dla_pozostalych_tmp
-            Rodzaj_sprzedazy.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
+            If tmp_tmp_Item.Contains("#") Then Rodzaj_sprzedazy.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
          Next
          ''  -----------------------------------------------------------------
          Dim Ile_licznik As Integer = 0
@@ -264,7 +264,7 @@ Public Class Form1
                   If CheckBox1.Checked = False Then
                      ' Single quotes are doubled because the value is placed inside a quoted
                      ' filter literal.
-                     tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(13)).Replace("'", "''") & "'")
+                     tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nazwa1='" & Mid(JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(13) & " " & tmp_tmp_Item(14) & ""), 1, 50).Replace("'", "''") & "'")
                   Else
                      tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & JK_Null(tmp_tmp_Item(18), "").ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'")
                   End If
@@ -282,11 +282,11 @@ Public Class Form1
                   ''  -------------------------------------------------------------------------------------------
                   Try
                      ' Column 3 feeds both DataZap and DataWys, column 2 feeds DataOpe; if one
-                     ' assignment throws, the ones after it on this line are skipped and the error
-                     ' is ignored.
+                     ' assignment throws, the error goes on to the row's Catch and the entry is not
+                     ' saved.
                      .DataZap = tmp_tmp_Item(3) : .DataOpe = tmp_tmp_Item(2) : .DataWys = tmp_tmp_Item(3)
                   Catch ex As Exception
-                     Dim Tmp = 0
+                     Throw
                   End Try
                   ''  -------------------------------------------------------------------------------------------
                   ''  --  FORMA PLATNOSCI  ----------------------------------------------------------------------
@@ -401,18 +401,19 @@ Public Class Form1
                   "HDR=Yes;IMEX=1;" &
                   "FORMAT=CSVDelimited"""
             ''  ------------------------------------------------------------------------
-            Dim JetConn = New System.Data.OleDb.OleDbConnection(JetConnStr)
-            JetConn.Open()
-            ''  ------------------------------------------------------------------------
-            Dim Polecenie = "SELECT " & IIf(_Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]"
-            ''  ------------------------------------------------------------------------
-            Dim JetComm = New System.Data.OleDb.OleDbCommand(Polecenie, JetConn)
-            Dim JetDA = New System.Data.OleDb.OleDbDataAdapter(JetComm)
-            JetDA.Fill(_DataTable)
-            JetDA.Dispose()
-            JetComm.Dispose()
-            JetConn.Close()
-            JetConn.Dispose()
+            Using JetConn As New System.Data.OleDb.OleDbConnection(JetConnStr)
+               JetConn.Open()
+               ''  ------------------------------------------------------------------------
+               Dim Polecenie = "SELECT " & IIf(_Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]"
+               ''  ------------------------------------------------------------------------
+               Using JetComm As New System.Data.OleDb.OleDbCommand(Polecenie, JetConn), JetDA As New System.Data.OleDb.OleDbDataAdapter(JetComm)
+                  JetDA.Fill(_DataTable)
+                  JetDA.Dispose()
+                  JetComm.Dispose()
+               End Using
+               JetConn.Close()
+               JetConn.Dispose()
+            End Using
             ' The import button is only enabled after a successful read.
             Button_Zapisz.Enabled = True
          Catch ex As Exception
@@ -455,6 +456,7 @@ Public Class Form1
          Dim _SqlConnection As New System.Data.SqlClient.SqlConnection("Data Source=" & _Serwer & ";" & "Initial Catalog=" & dim_tmp(1) & ";" & IIf(_Serwer_Integrated_Security, "Integrated Security=True", "user id=" & _Serwer_User & ";" & "password=" & _Serwer_Haslo).ToString)
          ''  ------------------------------------------------------------------------
          _SqlConnection.Open()
+         Tabela_WykonajPolecenie_Baza_Command.Connection.Close()
          Tabela_WykonajPolecenie_Baza_Command = New System.Data.SqlClient.SqlCommand
          Tabela_WykonajPolecenie_Baza_Command.Connection = _SqlConnection
          ' Timeout is in seconds.
