@@ -4,8 +4,7 @@ Public Class Form1
 
 #Region "Nowe mozliwosci obslugi blenden i znakow, konwersja (08.12.2013)"
    ''' <summary>
-   ''' The values 0, 1 and 2 are what JK_Konwertuj_Tekst matches in its Case branches, and callers
-   ''' here pass the plain numbers 2 and 0.
+   ''' The values 0, 1 and 2 are what JK_Konwertuj_Tekst matches in its Case branches.
    ''' </summary>
    Enum Standard_Znakow
       Windows1250 = 0
@@ -172,14 +171,14 @@ Public Class Form1
             ' The name is cut into three 50-character parts, so a 120-character name fills Nazwa1
             ' with 1-50, Nazwa2 with 51-100 and Nazwa3 with 101-120, and anything past 150
             ' characters is dropped.
-            Dim tmp_Nazwa As String = JK_Konwertuj_Tekst(2, 0, pom_tab_TraNag_row(13) & " " & pom_tab_TraNag_row(14) & "")
+            Dim tmp_Nazwa As String = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(13) & " " & pom_tab_TraNag_row(14) & "")
             rKontrahent_KNT.Nazwa1 = Mid(tmp_Nazwa, 1, 50)
             rKontrahent_KNT.Nazwa2 = Mid(tmp_Nazwa, 51, 50)
             rKontrahent_KNT.Nazwa3 = Mid(tmp_Nazwa, 101, 50)
             ''  -------------------------------------------------------------------
-            rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(2, 0, (pom_tab_TraNag_row(15) & ""))).ToString
+            rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(15) & ""))).ToString
             rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(16) & "").ToString
-            rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(2, 0, (pom_tab_TraNag_row(17) & ""))).ToString
+            rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(17) & ""))).ToString
             ''  -------------------------------------------------------------------
             sesja_KNT.Save()
             Form_Status_Dodaj_Opis("#PDodano kontrahenta: " & tmp_Nazwa & " , NIP: " & tmp_NIP, False)
@@ -187,7 +186,7 @@ Public Class Form1
             rKontrahent_KNT = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & rKontrahent_KNT.Akronim & "'")
             ''  -------------------------------------------------------------------
          Catch ex As Exception
-            Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & JK_Konwertuj_Tekst(2, 0, pom_tab_TraNag_row(13)) & "" & " , NIP: " & tmp_NIP & "|Użyję kontrahenta: !NIEOKREŚLONY!", False)
+            Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(13)) & "" & " , NIP: " & tmp_NIP & "|Użyję kontrahenta: !NIEOKREŚLONY!", False)
             rKontrahent_KNT = Uzyj_KNT_Nieokreslony(rKontrahent_KNT, pom_tab_TraNag_row)
          End Try
       End If
@@ -208,14 +207,14 @@ Public Class Form1
       Dim tmp_Nazwa As String
       ' NipE is only overwritten when the row's NIP differs from the configured placeholder NIP.
       If _Nip_Nieokreslony <> JK_Null(pom_tab_TraNag_row(18), "").ToString.Replace(" ", "").Replace("-", "").Trim Then rKontrahent_KNT.NipE = JK_Null(pom_tab_TraNag_row(18), "").ToString.Replace(" ", "").Replace("-", "").Trim
-      tmp_Nazwa = JK_Konwertuj_Tekst(2, 0, pom_tab_TraNag_row(13) & " " & pom_tab_TraNag_row(14) & "")
+      tmp_Nazwa = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(13) & " " & pom_tab_TraNag_row(14) & "")
       rKontrahent_KNT.Nazwa1 = Mid(tmp_Nazwa, 1, 50)
       rKontrahent_KNT.Nazwa2 = Mid(tmp_Nazwa, 51, 50)
       rKontrahent_KNT.Nazwa3 = Mid(tmp_Nazwa, 101, 50)
       ''  -------------------------------------------------------------------
-      rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(2, 0, (pom_tab_TraNag_row(15) & ""))).ToString
+      rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(15) & ""))).ToString
       rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(16) & "").ToString
-      rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(2, 0, (pom_tab_TraNag_row(17) & ""))).ToString
+      rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(17) & ""))).ToString
       Return rKontrahent_KNT
    End Function
    ''  -----------------------------------------------------------------------------------------------------------
@@ -249,8 +248,8 @@ Public Class Form1
             Ile_licznik += 1
             Try
                ''  -----------------------------------
-               Form_Status_Dodaj_Opis("(" & Ile_licznik & " z " & Ile & " ) Generuję zapisy vat dla kontrahenta: " & JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(13)), False)
-               TSL_Status.Text = "(" & Ile_licznik & " z " & Ile & " ) Generuję zapisy vat dla kontrahenta: " & JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(13))
+               Form_Status_Dodaj_Opis("(" & Ile_licznik & " z " & Ile & " ) Generuję zapisy vat dla kontrahenta: " & JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, tmp_tmp_Item(13)), False)
+               TSL_Status.Text = "(" & Ile_licznik & " z " & Ile & " ) Generuję zapisy vat dla kontrahenta: " & JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, tmp_tmp_Item(13))
                TS_Lewy.Refresh() : My.Application.DoEvents()
                ''  -----------------------------------
                JK_OPT_Sesja = JK_OPT_Login.CreateSession
@@ -264,7 +263,7 @@ Public Class Form1
                   If CheckBox1.Checked = False Then
                      ' Single quotes are doubled because the value is placed inside a quoted
                      ' filter literal.
-                     tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nazwa1='" & Mid(JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(13) & " " & tmp_tmp_Item(14) & ""), 1, 50).Replace("'", "''") & "'")
+                     tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nazwa1='" & Mid(JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, tmp_tmp_Item(13) & " " & tmp_tmp_Item(14) & ""), 1, 50).Replace("'", "''") & "'")
                   Else
                      tmp_Kontrahent = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & JK_Null(tmp_tmp_Item(18), "").ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'")
                   End If
@@ -312,7 +311,7 @@ Public Class Form1
                   ''  RODZAJ SPRZEDAZY DLA POZOSTALYCH
                   Dim Rodzaj_DlaPozostalych_tmp_tmp As String = 1
                   ''  ---------------------------------
-                  Dim Rodzaj_DlaPozostalych As String = JK_Konwertuj_Tekst(2, 0, tmp_tmp_Item(23))
+                  Dim Rodzaj_DlaPozostalych As String = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, tmp_tmp_Item(23))
                   For Each Item As Object In Rodzaj_sprzedazy
                      If Item(0) = Rodzaj_DlaPozostalych Then
                         Rodzaj_DlaPozostalych_tmp_tmp = Item(1)

@@ -110,7 +110,7 @@ Public Class Testy
                  Assert.Equal("K72", f._DataTable.Columns(72).ColumnName)
                  Assert.Equal("FV/W1", f._DataTable.Rows(0)(5))
                  Assert.Equal("100,00", f._DataTable.Rows(0)(62))
-                 Assert.Equal("Zakład", f.JK_Konwertuj_Tekst(2, 0, f._DataTable.Rows(0)(13)))
+                 Assert.Equal("Zakład", f.JK_Konwertuj_Tekst(Form1.Standard_Znakow.Mazovia, Form1.Standard_Znakow.Windows1250, f._DataTable.Rows(0)(13)))
                  Assert.IsType(Of DBNull)(f._DataTable.Rows(0)(14))
                  Assert.True(f.Button_Zapisz.Enabled)
                  Wczytaj(f, Nothing)
