@@ -19,9 +19,6 @@ Public Class Form1
                                       ByVal format_wy As Standard_Znakow, _
                                       ByVal tekst As String) As String
       ''  ================================================================================================================
-      Dim Tekst_2 As String = tekst
-      Dim tekst_3 As String = tekst
-      Dim tekst_2_arr As New ArrayList
 
       ''  WINDOWS 1250
       Dim ASCII_Przeklad_Win_1250() As Integer = {165, 198, 202, 163, 209, 211, 140, 143, 175, 185, 230, 234, 179, 241, 243, 156, 159, 191}
@@ -54,11 +51,9 @@ Public Class Form1
                   Case 0 ''  win 1250 (standardowe)
                      Dim tmp_Zamiana_Tekst As String = ""
                      ' Characters whose code is not in the Mazovia array are copied unchanged.
-                     For Each z In tekst_3.ToCharArray
-                        Dim tmp_Mazovia = Asc(z)
+                     For Each z In tekst.ToCharArray
                         If Array.IndexOf(ASCII_Przeklad_Mazovia, Asc(z)) > -1 Then
-                           Dim tmp = Chr(ASCII_Przeklad_Win_1250(Array.IndexOf(ASCII_Przeklad_Mazovia, Asc(z))))
-                           tmp_Zamiana_Tekst &= tmp
+                           tmp_Zamiana_Tekst &= Chr(ASCII_Przeklad_Win_1250(Array.IndexOf(ASCII_Przeklad_Mazovia, Asc(z))))
                         Else
                            tmp_Zamiana_Tekst &= z
                         End If
@@ -136,8 +131,7 @@ Public Class Form1
    ''  -----------------------------------------------------------------------------------------------------------
    Public Function Dodaj_KNT(ByVal pom_tab_TraNag_row) As CDNHeal.Kontrahent
       ''  ------------------------------------------------------------------------------------
-      Dim rKontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.KontrahentClass
-      rKontrahent_KNT = Nothing
+      Dim rKontrahent_KNT As CDNHeal.Kontrahent = Nothing
       ' The NIP is normalised by removing spaces and dashes, so "999-999-99 91" matches the
       ' default "9999999991".
       If RadioButton_Nieokreslony.Checked = True Or _Nip_Nieokreslony = JK_Null(pom_tab_TraNag_row(18), "").ToString.Replace(" ", "").Replace("-", "").Trim Then
@@ -146,8 +140,6 @@ Public Class Form1
       Else
          ''  -------------------------------------------------------------------------------
          Dim tmp_NIP As String = JK_Null(pom_tab_TraNag_row(18), "").ToString.Replace(" ", "").Replace("-", "").Trim
-         ''  -------------------------------------------------------------------------------
-         sesja_KNT = JK_OPT_Login.CreateSession
          ''  -------------------------------------------------------------------------------
          Try
 
@@ -176,9 +168,9 @@ Public Class Form1
             rKontrahent_KNT.Nazwa2 = Mid(tmp_Nazwa, 51, 50)
             rKontrahent_KNT.Nazwa3 = Mid(tmp_Nazwa, 101, 50)
             ''  -------------------------------------------------------------------
-            rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(15) & ""))).ToString
-            rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(16) & "").ToString
-            rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(17) & ""))).ToString
+            rKontrahent_KNT.Adres.Ulica = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(15) & "")
+            rKontrahent_KNT.Adres.KodPocztowyZKreska = pom_tab_TraNag_row(16) & ""
+            rKontrahent_KNT.Adres.Miasto = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(17) & "")
             ''  -------------------------------------------------------------------
             sesja_KNT.Save()
             Form_Status_Dodaj_Opis("#PDodano kontrahenta: " & tmp_Nazwa & " , NIP: " & tmp_NIP, False)
@@ -212,9 +204,9 @@ Public Class Form1
       rKontrahent_KNT.Nazwa2 = Mid(tmp_Nazwa, 51, 50)
       rKontrahent_KNT.Nazwa3 = Mid(tmp_Nazwa, 101, 50)
       ''  -------------------------------------------------------------------
-      rKontrahent_KNT.Adres.Ulica = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(15) & ""))).ToString
-      rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(16) & "").ToString
-      rKontrahent_KNT.Adres.Miasto = (JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, (pom_tab_TraNag_row(17) & ""))).ToString
+      rKontrahent_KNT.Adres.Ulica = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(15) & "")
+      rKontrahent_KNT.Adres.KodPocztowyZKreska = pom_tab_TraNag_row(16) & ""
+      rKontrahent_KNT.Adres.Miasto = JK_Konwertuj_Tekst(Standard_Znakow.Mazovia, Standard_Znakow.Windows1250, pom_tab_TraNag_row(17) & "")
       Return rKontrahent_KNT
    End Function
    ''  -----------------------------------------------------------------------------------------------------------
@@ -254,7 +246,7 @@ Public Class Form1
                ''  -----------------------------------
                JK_OPT_Sesja = JK_OPT_Login.CreateSession
                ''  --------------------------------------------------------------------
-               Dim NewSLO, NewPoz As String
+               Dim NewSLO As String
                Dim Element_VAT As CDNRVAT.VATElement
                Dim vatEntry As CDNRVAT.VAT = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
                Dim tmp_Kontrahent As CDNHeal.Kontrahent
@@ -279,14 +271,10 @@ Public Class Form1
                   .Typ = 2
                   .Rejestr = ComboBox_Rejestr.Text
                   ''  -------------------------------------------------------------------------------------------
-                  Try
-                     ' Column 3 feeds both DataZap and DataWys, column 2 feeds DataOpe; if one
-                     ' assignment throws, the error goes on to the row's Catch and the entry is not
-                     ' saved.
-                     .DataZap = tmp_tmp_Item(3) : .DataOpe = tmp_tmp_Item(2) : .DataWys = tmp_tmp_Item(3)
-                  Catch ex As Exception
-                     Throw
-                  End Try
+                  ' Column 3 feeds both DataZap and DataWys, column 2 feeds DataOpe; if one
+                  ' assignment throws, the error goes on to the row's Catch and the entry is not
+                  ' saved.
+                  .DataZap = tmp_tmp_Item(3) : .DataOpe = tmp_tmp_Item(2) : .DataWys = tmp_tmp_Item(3)
                   ''  -------------------------------------------------------------------------------------------
                   ''  --  FORMA PLATNOSCI  ----------------------------------------------------------------------
                   Dim Tmp_Nazwa_Formy_Platnosci As String = "gotówka"
@@ -355,7 +343,6 @@ Public Class Form1
                   ''  ----------------------------------------------------
                   NewSLO = vatEntry.SprawdzDuplikatVATEx(0)
                   If NewSLO = "" Then JK_OPT_Sesja.Save() Else Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! - duplikacja z dokumentem(ami): " & NewSLO, False)
-                  NewPoz = ""
                End With
                ''  ===========================================================================================================
             Catch ex As Exception
@@ -389,8 +376,6 @@ Public Class Form1
       Me.Refresh()
       tbl_Faktury = New ArrayList
       ''  -------------------------------------------------
-      Dim Czy_Podziel_Na_Dni As Boolean = False
-      ''  -------------------------------------------------
       If Me.OpenFileDialog1.FileName <> "*.csv" Then
          JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
          Try
@@ -407,11 +392,7 @@ Public Class Form1
                ''  ------------------------------------------------------------------------
                Using JetComm As New System.Data.OleDb.OleDbCommand(Polecenie, JetConn), JetDA As New System.Data.OleDb.OleDbDataAdapter(JetComm)
                   JetDA.Fill(_DataTable)
-                  JetDA.Dispose()
-                  JetComm.Dispose()
                End Using
-               JetConn.Close()
-               JetConn.Dispose()
             End Using
             ' The import button is only enabled after a successful read.
             Button_Zapisz.Enabled = True

@@ -19,9 +19,6 @@ Namespace Global.System.Data.OleDb
       Public Sub Open()
          If Not Directory.Exists(Folder) Then Throw New DirectoryNotFoundException("Nie można otworzyć folderu: " & Folder)
       End Sub
-
-      Public Sub Close()
-      End Sub
    End Class
 
    Public Class OleDbCommand
