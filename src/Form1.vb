@@ -221,9 +221,9 @@ Public Class Form1
          ''  -----------------------------------------------------------------
          Dim Form_Platnosci As String = Rejestr_Odczytaj("Mapowanie form płatności", False).ToString.Trim
          ''  -----------------------------------------------------------------
-         Dim Form_tmp As String() = Form_Platnosci.Split(";") : Dim Form As New ArrayList
+         Dim Form_tmp As String() = Form_Platnosci.Split(";") : Dim Mapowanie_Form_Platnosci As New ArrayList
          For Each tmp_tmp_Item As String In Form_tmp
-            If tmp_tmp_Item.Contains("#") Then Form.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
+            If tmp_tmp_Item.Contains("#") Then Mapowanie_Form_Platnosci.Add(New String() {tmp_tmp_Item.Split("#")(0), tmp_tmp_Item.Split("#")(1)})
          Next
          Dim Rodzaj_sprzedazy_dla_pozostalych As String = Rejestr_Odczytaj("Mapowanie rodzaju sprzedaży (1 - towary 2 - inne 3 - środki trwałe 4 - usługi 5 - środki transportu 6 - nieruchomości 7 - paliwo)", False).ToString.Trim
          ''  -----------------------------------------------------------------
@@ -278,7 +278,7 @@ Public Class Form1
                   ''  -------------------------------------------------------------------------------------------
                   ''  --  FORMA PLATNOSCI  ----------------------------------------------------------------------
                   Dim Tmp_Nazwa_Formy_Platnosci As String = "gotówka"
-                  For Each Item As Object In Form
+                  For Each Item As Object In Mapowanie_Form_Platnosci
                      If Item(0) = tmp_tmp_Item(37) Then
                         Tmp_Nazwa_Formy_Platnosci = Item(1)
                         Exit For
@@ -427,7 +427,7 @@ Public Class Form1
    ''' first ";" in the combo text and reloads the register list, so "Firma;CDN_Firma" opens catalog
    ''' CDN_Firma; text without ";" makes dim_tmp(1) throw.
    ''' </summary>
-   Private Sub ComboBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+   Private Sub ComboBox_Bazy_Wielofirmowosc_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
       ''  ------------------------------------------------
       If _Licencja_WersjaNr > 1 Then
          ''  ------------------------------------------------------------------------------------------------------------------
