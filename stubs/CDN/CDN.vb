@@ -58,7 +58,7 @@ Namespace CDNBase
 
       Public Function CreateObject(ByVal _Nazwa As String) As Object
          Select Case _Nazwa
-            Case "CDN.Kontrahenci" : Return New Kolekcja(Me, "CDN.Kontrahenci", GetType(CDNHeal.KontrahentClass))
+            Case "CDN.Kontrahenci" : Return New Kolekcja(Me, "CDN.Kontrahenci", GetType(CDNHeal.Kontrahent))
             Case "CDN.RejestryVat" : Return New Kolekcja(Me, "CDN.VatNag", GetType(CDNRVAT.VAT))
             Case "CDN.FormyPlatnosci" : Return New Kolekcja(Me, "CDN.FormyPlatnosci", GetType(FormaPlatnosci))
          End Select
@@ -148,10 +148,6 @@ Namespace CDNHeal
          CDNBase.Wykonaj(c, "INSERT INTO CDN.Kontrahenci (Knt_Kod, Knt_Nip, Knt_Finalny, Knt_Nazwa1, Knt_Nazwa2, Knt_Nazwa3, Knt_Ulica, Knt_KodPocztowy, Knt_Miasto) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8)",
                          Akronim, NipE, Finalny, Nazwa1, Nazwa2, Nazwa3, Adres.Ulica, Adres.KodPocztowyZKreska, Adres.Miasto)
       End Sub
-   End Class
-
-   Public Class KontrahentClass
-      Inherits Kontrahent
    End Class
 End Namespace
 
